@@ -1,0 +1,5 @@
+Module version_update
+    Public Sub CheckNewVer()
+
+    End Sub
+End Module
