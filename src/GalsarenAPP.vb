@@ -133,7 +133,8 @@ Public Class GalsarenAPP
                 content.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/json")
 
                 '向服务器发送请求
-                Dim response As HttpResponseMessage = Await httpClient.PostAsync(serverUrl, content)
+                ' Setting.json's ServerUrl, when present, points the check-in at another server.
+                Dim response As HttpResponseMessage = Await httpClient.PostAsync(GalsarenSetting.GetSetting("ServerUrl", serverUrl), content)
                 ' 读取返回的 JSON 数据
                 Dim responseJson As String = Await response.Content.ReadAsStringAsync()
                 Console.WriteLine("Server Response: " & responseJson)

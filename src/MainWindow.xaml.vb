@@ -18,7 +18,7 @@ Partial Public Class MainWindow
     Private filesize2 As Byte
 
     Public GalsarenAPP As New GalsarenAPP
-    Public NewConfig As New Config()
+    Friend NewConfig As New common.Config()
 
     Private _dispatcherFrame As DispatcherFrame
 
@@ -949,14 +949,14 @@ Partial Public Class MainWindow
 
             ' 计算剪辑后的文件长度
             Dim totallength As Single = 0
-            ' Each clip entry is removed time (end minus start), so the new length is the original
-            ' minus their sum. Example: 120 s with clips 2.0–3.5 and 10.0–10.5 gives 118 s.
+            ' The new length is the sum of the spans the export keeps: all but the quiet cuts.
+            ' Example: 120 s with cuts 2.0–3.5 and 10.0–10.5 gives 118 s.
             ' timelenght2 must be set before GetNewFileSize reads it.
-            For Each data In clipList
-                totallength = totallength + data.Item(2) - data.Item(1)
+            For Each data As Double() In tool_ffmpeg.KeptSpans(clipList)
+                totallength = totallength + data(1) - data(0)
             Next
 
-            timelenght2 = timelenght1 - totallength
+            timelenght2 = totallength
             TB_info2.Text = FormatDuration(timelenght2)
 
 
@@ -1246,6 +1246,7 @@ Partial Public Class MainWindow
 
         ' Subscribe before the request, so a push result raised by it is handled.
         AddHandler GalsarenAPP.GetPushData, AddressOf CallPushData
+        AddHandler GalsarenAPP.GetGalsarenAPP, AddressOf CallGalsarenAPP
         GalsarenAPP.GalsarenToServer(0)
 
         If IsCmd Then
