@@ -82,8 +82,8 @@ Partial Public Class MainWindow
     Private Sub CB_pvSelectionChanged()
         ' The first selection change is swallowed. At load, restoring pvSelect raises this event
         ' before intTime is restored, and applying the preset then would overwrite the saved
-        ' interval. Later changes map index 0..4 to 0.5..0.1 seconds; any other index leaves the
-        ' text as is.
+        ' interval. Later changes map index 0..4 to 0.5..0.1 seconds, written in the machine's
+        ' locale as DataParse reads them; any other index leaves the text as is.
         If CB_pvSelection_used < 1 Then
             CB_pvSelection_used += 1
             Return
@@ -92,15 +92,15 @@ Partial Public Class MainWindow
 
         Select Case CB_pvSelect.SelectedIndex
             Case 0
-                inputBox_intTime.Text = "0.5"
+                inputBox_intTime.Text = 0.5
             Case 1
-                inputBox_intTime.Text = "0.4"
+                inputBox_intTime.Text = 0.4
             Case 2
-                inputBox_intTime.Text = "0.3"
+                inputBox_intTime.Text = 0.3
             Case 3
-                inputBox_intTime.Text = "0.2"
+                inputBox_intTime.Text = 0.2
             Case 4
-                inputBox_intTime.Text = "0.1"
+                inputBox_intTime.Text = 0.1
         End Select
 
     End Sub
@@ -202,7 +202,7 @@ Partial Public Class MainWindow
     Private Sub BtnOpenFile()
         Dim dialog As New OpenFileDialog()
         dialog.Title = "选择文件"
-        dialog.Filter = "所有文件 (*.*)|*.*|视频文件 (*.mp4;*.mov;*.avi;*.mpeg;*.wmv)|音频文件 (*.wav;*.mp3;*.ogg;*.m4s)"
+        dialog.Filter = "所有文件 (*.*)|*.*|视频文件 (*.mp4;*.mov;*.avi;*.mpeg;*.wmv)|*.mp4;*.mov;*.avi;*.mpeg;*.wmv|音频文件 (*.wav;*.mp3;*.ogg;*.m4s)|*.wav;*.mp3;*.ogg;*.m4s"
         dialog.Multiselect = False ' 是否允许选择多个文件
 
         If dialog.ShowDialog() = True Then
@@ -276,7 +276,7 @@ Partial Public Class MainWindow
             ' 控制幅度的系数
             Dim i As Integer = waveDataSingle.Count / canvasWidth '采样点
             Dim Waveheight As Double = 90
-            For i2 As Integer = 0 To waveDataSingle.Count - 1 Step i / 2
+            For i2 As Integer = 0 To waveDataSingle.Count - 1 Step Math.Max(1, i / 2)
 
                 time = time + 0.5
 
@@ -483,18 +483,18 @@ Partial Public Class MainWindow
 
         Select Case e.RoutedEvent.Name
             Case "MouseMove"
-                TextVer.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#8899BB"), Color))
+                TextUpdate.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#8899BB"), Color))
             Case "MouseLeave"
-                TextVer.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#AAAAAA"), Color))
+                TextUpdate.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#AAAAAA"), Color))
             Case "MouseDown"
-                TextVer.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#777777"), Color))
+                TextUpdate.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#777777"), Color))
                 Try
                     Process.Start("https://app.example/index.php/archives/27/")
                 Catch ex As Exception
                     ' 异常处理
                 End Try
             Case "MouseUp"
-                TextVer.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#AAAAAA"), Color))
+                TextUpdate.Foreground = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#AAAAAA"), Color))
             Case Else
 
         End Select
@@ -530,11 +530,12 @@ Partial Public Class MainWindow
 
     Private Sub MainWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' The window is hidden before saving. Interval and threshold are saved as raw text and
-        ' Loaded parses them, so non-numeric text there aborts its settings block.
+        ' Loaded parses them, so non-numeric text there aborts its settings block. The position
+        ' saved is the normal one, also when the window is minimized or maximized.
         Me.Visibility = 1
 
-        GalsarenSetting.SaveSetting("WPX", Me.Left)
-        GalsarenSetting.SaveSetting("WPY", Me.Top)
+        GalsarenSetting.SaveSetting("WPX", Me.RestoreBounds.Left)
+        GalsarenSetting.SaveSetting("WPY", Me.RestoreBounds.Top)
 
         GalsarenSetting.SaveSetting("pvSelect", CB_pvSelect.SelectedIndex)
         GalsarenSetting.SaveSetting("OutputFormat", CB_OutputEx.SelectedIndex)
@@ -670,7 +671,7 @@ Partial Public Class MainWindow
 
         Dim fileDialog As New OpenFileDialog()
         fileDialog.Title = "选择文件"
-        fileDialog.Filter = "所有文件 (*.*)|*.*|视频文件 (*.mp4;*.mov;*.avi;*.mpeg;*.wmv)|音频文件 (*.wav;*.mp3;*.ogg;*.m4s)"
+        fileDialog.Filter = "所有文件 (*.*)|*.*|视频文件 (*.mp4;*.mov;*.avi;*.mpeg;*.wmv)|*.mp4;*.mov;*.avi;*.mpeg;*.wmv|音频文件 (*.wav;*.mp3;*.ogg;*.m4s)|*.wav;*.mp3;*.ogg;*.m4s"
         fileDialog.Multiselect = True ' 允许选择多个文件
 
         If fileDialog.ShowDialog() = True Then
@@ -988,6 +989,12 @@ Partial Public Class MainWindow
             Return True
 
         Catch ex As Exception
+            ThisViewModel.MeTitle = $"{common.MeTitle} - 分析失败"
+            ThisViewModel.ProcessBox_Visibility = Visibility.Collapsed
+            ' As with a failed read, batch runs skip the file without a message box.
+            If Not common.BatchMode Then
+                MsgBox($"分析错误:{vbCrLf} {ex.Message}", MsgBoxStyle.Critical, "错误")
+            End If
             Return False
         End Try
 
@@ -1167,7 +1174,7 @@ Partial Public Class MainWindow
         '复位按钮功能
         BtnStartBatch.IsEnabled = True
         Me.BtnStartBatch.Content = "开始队列"
-        Dim result As MsgBoxResult = MsgBox($"{fListCount} 个文件处理完成！", MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.YesNo + MsgBoxStyle.Information, "完成")
+        Dim result As MsgBoxResult = MsgBox($"{fListCount} 个文件处理完成！", MsgBoxStyle.Information, "完成")
 
     End Sub
 
@@ -1218,7 +1225,7 @@ Partial Public Class MainWindow
             CB_pvSelect.SelectedIndex = Integer.Parse(GalsarenSetting.GetSetting("pvSelect", "2"))
             CB_OutputEx.SelectedIndex = Integer.Parse(GalsarenSetting.GetSetting("OutputFormat", "1"))
 
-            inputBox_intTime.Text = Single.Parse(GalsarenSetting.GetSetting("intTime", "0.2"))
+            inputBox_intTime.Text = Single.Parse(GalsarenSetting.GetSetting("intTime", 0.2))
             inputBox_Vol.Text = Single.Parse(GalsarenSetting.GetSetting("minVol", "-32"))
 
             CB_BatchFileReplace.IsChecked = Boolean.Parse(GalsarenSetting.GetSetting("BatchFileReplace", "False"))

@@ -106,9 +106,10 @@ Module Subtitle
         End Try
     End Function
 
-    Private Function ParseToMs(s As String) As Long
+    ''' <summary>Subtitle times are written invariantly; clip times come in the current culture.</summary>
+    Private Function ParseToMs(s As String, Optional culture As IFormatProvider = Nothing) As Long
         Try
-            Return CLng(Math.Round(Double.Parse(s.Trim(), System.Globalization.CultureInfo.InvariantCulture) * 1000, MidpointRounding.AwayFromZero))
+            Return CLng(Math.Round(Double.Parse(s.Trim(), If(culture, System.Globalization.CultureInfo.InvariantCulture)) * 1000, MidpointRounding.AwayFromZero))
         Catch
             Return 0L
         End Try
@@ -119,7 +120,7 @@ Module Subtitle
         If silentClips Is Nothing OrElse silentClips.Count = 0 Then Return merged
         ' Spans with end <= start are discarded before sorting by start, so the merge below never
         ' sees an empty span.
-        Dim sorted = (From c In silentClips Select p = New Long() {ParseToMs(c(1)), ParseToMs(c(2))} Where p(1) > p(0) Order By p(0)).ToList()
+        Dim sorted = (From c In silentClips Select p = New Long() {ParseToMs(c(1), System.Globalization.CultureInfo.CurrentCulture), ParseToMs(c(2), System.Globalization.CultureInfo.CurrentCulture)} Where p(1) > p(0) Order By p(0)).ToList()
         For Each p In sorted
             ' Spans that overlap or merely touch (start <= previous end) are joined into one.
             If merged.Count > 0 AndAlso p(0) <= merged(merged.Count - 1)(1) Then
@@ -186,7 +187,7 @@ Module Subtitle
                 anomalyCount += 1
                 echo("校验警告 字幕#" & sub1(0) & " 时间异常: " & actualStart & "ms -> " & actualEnd & "ms")
             End If
-            prevEnd = actualStart
+            prevEnd = actualEnd
         Next
 
         echo("UsingClip 校验: 无声段 " & mergedSilent.Count & " 个, 共剪掉 " & totalRemoved & "ms, 保留字幕 " & SubTitleStr_New.Count & " 条, 异常 " & anomalyCount & " 条")

@@ -41,14 +41,15 @@ Module Cmd
 
                 ' 如果参数无效，使用默认值
                 Try
-                    ' Empty or unparseable values fall back to 0.3 s and −30 dB.
-                    int_time = Single.Parse(x)
+                    ' Empty or unparseable values fall back to 0.3 s and −30 dB. Both are read with a
+                    ' point decimal, whatever the machine's locale.
+                    int_time = Single.Parse(x, System.Globalization.CultureInfo.InvariantCulture)
                 Catch
                     int_time = 0.3
                 End Try
 
                 Try
-                    min_volume = Single.Parse(x2)
+                    min_volume = Single.Parse(x2, System.Globalization.CultureInfo.InvariantCulture)
                 Catch
                     min_volume = -30
                 End Try
@@ -61,7 +62,8 @@ Module Cmd
                 echo($"分析完成: {clipList.Count} 段剪辑")
                 CmdLog($"分析完成: {clipList.Count} 段剪辑")
                 Dim ext2 As String = (If(ext, "")).Trim().ToLowerInvariant()
-                ' Accepts both "mp3" and ".mp3".
+                ' Accepts both "mp3" and ".mp3"; without -f the output is MP3.
+                If ext2 = "" Then ext2 = ".mp3"
                 If Not ext2.StartsWith(".") Then ext2 = "." & ext2
                 Select Case ext2
                     Case ".mp3"

@@ -25,6 +25,25 @@ Public Class CommandModeTests
     End Function
 
     <Fact>
+    Public Async Function WithoutFormat_WritesMp3() As Task
+        Dim input As String = Media.ToneSilenceTone(dir, "take.wav")
+        Assert.True(Await RunCommandMode(input, ""))
+        Assert.InRange(Duration(Path.Combine(dir, "galsaren_take.mp3")), 2.25, 2.4)
+    End Function
+
+    <Fact>
+    Public Async Function CommaDecimalLocale_ReadsThePointGapAsTenths() As Task
+        Dim input As String = Media.ToneSilenceTone(dir, "take.wav")
+        Dim before As String = Media.SetCulture("de-DE")
+        Try
+            Assert.True(Await RunCommandMode(input, "wav"))
+        Finally
+            Media.SetCulture(before)
+        End Try
+        Assert.InRange(Duration(Path.Combine(dir, "galsaren_take.wav")), 2.25, 2.35)
+    End Function
+
+    <Fact>
     Public Async Function GivenOutputWithoutExtension_GetsTheRequestedOne() As Task
         Dim input As String = Media.ToneSilenceTone(dir, "take.wav")
         Assert.True(Await RunCommandMode(input, "wav", Path.Combine(dir, "cut")))

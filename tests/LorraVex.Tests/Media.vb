@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports Xunit
 
@@ -30,6 +31,14 @@ Module Media
         Run("ffmpeg", "-v error -y -f lavfi -i sine=f=1000:d=1 -f lavfi -i anullsrc=r=44100:cl=mono:d=2 -f lavfi -i sine=f=1000:d=1 " &
             $"-filter_complex [0][1][2]concat=n=3:v=0:a=1 ""{file}""")
         Return file
+    End Function
+
+    ''' <summary>Makes name the locale of this and every later thread, as on a machine set to it; returns the one before.</summary>
+    Public Function SetCulture(name As String) As String
+        Dim before As String = CultureInfo.CurrentCulture.Name
+        CultureInfo.CurrentCulture = New CultureInfo(name)
+        CultureInfo.DefaultThreadCurrentCulture = CultureInfo.CurrentCulture
+        Return before
     End Function
 
     Public Function Probe(file As String, entry As String) As String

@@ -19,12 +19,19 @@ Public Class SubtitleTests
         Return Path.Combine(dir, "galsaren_take.srt")
     End Function
 
-    <Fact>
-    Public Sub Analysis_WritesTheSubtitleWithTheCutTakenOut()
-        Dim written As String = AnalyseWithSubtitle(
-            "1" & vbCrLf & "00:00:00,200 --> 00:00:00,800" & vbCrLf & "before" & vbCrLf & vbCrLf &
-            "2" & vbCrLf & "00:00:01,500 --> 00:00:02,500" & vbCrLf & "inside" & vbCrLf & vbCrLf &
-            "3" & vbCrLf & "00:00:03,200 --> 00:00:03,800" & vbCrLf & "after" & vbCrLf)
+    ''' <summary>The same on a machine whose locale writes decimal commas (de-DE).</summary>
+    <Theory, InlineData("en-US"), InlineData("de-DE")>
+    Public Sub Analysis_WritesTheSubtitleWithTheCutTakenOut(locale As String)
+        Dim before As String = Media.SetCulture(locale)
+        Dim written As String
+        Try
+            written = AnalyseWithSubtitle(
+                "1" & vbCrLf & "00:00:00,200 --> 00:00:00,800" & vbCrLf & "before" & vbCrLf & vbCrLf &
+                "2" & vbCrLf & "00:00:01,500 --> 00:00:02,500" & vbCrLf & "inside" & vbCrLf & vbCrLf &
+                "3" & vbCrLf & "00:00:03,200 --> 00:00:03,800" & vbCrLf & "after" & vbCrLf)
+        Finally
+            Media.SetCulture(before)
+        End Try
         ' The cut runs from 1.150 s to 2.848 s, so 1.698 s come out of every later time.
         Assert.Equal(
             "1" & vbCrLf & "00:00:00,200 --> 00:00:00,800" & vbCrLf & "before" & vbCrLf & vbCrLf &
