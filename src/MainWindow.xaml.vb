@@ -12,8 +12,8 @@ Imports Line = System.Windows.Shapes.Line
 
 Partial Public Class MainWindow
     Private CB_pvSelection_used As Integer = 0
-    Private timelenght1 As Single
-    Private timelenght2 As Single
+    Private timeLength1 As Single
+    Private timeLength2 As Single
     Private filesize1 As Byte
     Private filesize2 As Byte
 
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
     '生成XML
     Private Sub BtnOutputMore_Click()
         ' XML export needs a finished analysis (step 2).
-        If WorkSetp > 1 Then
+        If WorkStep > 1 Then
             Fcpx_XML.OutputXML()
 
             GalsarenAPP.GalsarenToServer(6)
@@ -435,21 +435,21 @@ Partial Public Class MainWindow
         Select Case CB_OutputEx.SelectedIndex
             Case 0 ' 保留源格式
                 '需要根据仅输出的二进制（纯声音）大小预测最终大小
-                fsize = FormatSize(timelenght2 * 44100 * 16 * 2 / 8)
+                fsize = FormatSize(timeLength2 * 44100 * 16 * 2 / 8)
             Case 1 ' .aac (超高保真 320kbps)
                 '需要根据仅输出的二进制（纯声音）大小预测最终大小
-                fsize = FormatSize(timelenght2 * 1024 * 320 / 8)
+                fsize = FormatSize(timeLength2 * 1024 * 320 / 8)
             Case 2 ' .mp3 (高保真 192kbps)
                 '需要根据仅输出的二进制（纯声音）大小预测最终大小
-                fsize = FormatSize(timelenght2 * 1024 * 192 / 8)
+                fsize = FormatSize(timeLength2 * 1024 * 192 / 8)
             Case 3 ' .mp4 (视频，无失真）
                 '需要根据仅输出的二进制（纯声音）大小预测最终大小
-                fsize = FormatSize(timelenght2 * 1024 * 20000 / 8)
+                fsize = FormatSize(timeLength2 * 1024 * 20000 / 8)
             Case 4 ' .mp4 (视频，质量降低）
                 '需要根据仅输出的二进制（纯声音）大小预测最终大小
-                fsize = "(约) " & FormatSize(timelenght2 * 1024 * 2000 / 8)
+                fsize = "(约) " & FormatSize(timeLength2 * 1024 * 2000 / 8)
             Case Else
-                fsize = FormatSize(timelenght2 * 1024 * 192 / 8)
+                fsize = FormatSize(timeLength2 * 1024 * 192 / 8)
         End Select
 
         Return fsize
@@ -861,12 +861,12 @@ Partial Public Class MainWindow
         common.ThisViewModel.ProcessBox_Visibility = Visibility.Collapsed
         common.ThisViewModel.ProcessBox_Msg = $"{common.MeTitle} - {tool_ffmpeg.waveDataSingle.Count:N0} 个浮点"
 
-        WorkSetp = 1
+        WorkStep = 1
 
         ' Duration is the sample count divided by Samp_Rate, so 2,646,000 samples at 44100 is 60
         ' s.
-        timelenght1 = tool_ffmpeg.waveDataSingle.Count / Samp_Rate
-        TB_info1.Text = FormatDuration(timelenght1)
+        timeLength1 = tool_ffmpeg.waveDataSingle.Count / Samp_Rate
+        TB_info1.Text = FormatDuration(timeLength1)
 
         Try
             Set_LinkSubtitle_State(AutoLinkSubtitleFile(common.FILEPATH))
@@ -904,7 +904,7 @@ Partial Public Class MainWindow
     Private Async Sub CB_OutputEx_LostFocus(sender As Object, e As RoutedEventArgs)
         ' Wired to SelectionChanged in XAML. It re-analyses without a report so the size estimate
         ' follows the chosen format. Before a file loads (step 0) it does nothing.
-        If common.WorkSetp >= 1 Then
+        If common.WorkStep >= 1 Then
             Await RunClipAnalysisAsync(True)
         End If
     End Sub
@@ -952,13 +952,13 @@ Partial Public Class MainWindow
             Dim totallength As Single = 0
             ' The new length is the sum of the spans the export keeps: all but the quiet cuts.
             ' Example: 120 s with cuts 2.0–3.5 and 10.0–10.5 gives 118 s.
-            ' timelenght2 must be set before GetNewFileSize reads it.
+            ' timeLength2 must be set before GetNewFileSize reads it.
             For Each data As Double() In tool_ffmpeg.KeptSpans(clipList)
                 totallength = totallength + data(1) - data(0)
             Next
 
-            timelenght2 = totallength
-            TB_info2.Text = FormatDuration(timelenght2)
+            timeLength2 = totallength
+            TB_info2.Text = FormatDuration(timeLength2)
 
 
             If System.IO.File.Exists(common.FILEPATH) Then
@@ -973,7 +973,7 @@ Partial Public Class MainWindow
             End If
 
             ' 仅修改工作流为：已选择目标文件、输出格式，并监听中
-            common.WorkSetp = 2
+            common.WorkStep = 2
 
             ' 改变"正在加载"
             ThisViewModel.MeTitle = $"{common.MeTitle}" & $" - {tool_ffmpeg.waveDataSingle.Count:N0} 个浮点 {clipList.Count:N0} 段剪辑"
@@ -1003,12 +1003,12 @@ Partial Public Class MainWindow
     '手动导出
     Private Async Sub BtnOutput()
 
-        If common.WorkSetp = 0 Then
+        If common.WorkStep = 0 Then
             MsgBox("请先选择媒体文件")
             Return
         End If
 
-        If common.WorkSetp = 1 Then
+        If common.WorkStep = 1 Then
             MsgBox("请进行音频分析处理")
             Return
         End If
@@ -1179,7 +1179,7 @@ Partial Public Class MainWindow
     End Sub
 
 
-    Public Async Sub MainWindo_Loaded() Handles Me.Loaded
+    Public Async Sub MainWindow_Loaded() Handles Me.Loaded
         ' The long-path switches are set only on Windows 10 or later.
         If Environment.OSVersion.Version.Major >= 10 Then
             AppContext.SetSwitch("System.IO.UseLegacyPathHandling", False)

@@ -30,7 +30,7 @@ Module Cmd
                 tool_ffmpeg.waveDataSingle.Clear()
                 tool_ffmpeg.waveDatadb.Clear()
                 tool_ffmpeg.waveDataSingle = tool_ffmpeg.GetAudioWaveform(FILEPATH, Samp_Rate)
-                WorkSetp = 1
+                WorkStep = 1
                 echo($"波形读取完成: {waveDataSingle.Count:N0} 个浮点")
                 ' An empty waveform stops the run before any analysis.
                 If waveDataSingle.Count = 0 Then
@@ -58,7 +58,7 @@ Module Cmd
                 clipList.Clear()
                 ' clipList was cleared above because this call appends to it.
                 AsyncCheckWavePoint()
-                WorkSetp = 2
+                WorkStep = 2
                 echo($"分析完成: {clipList.Count} 段剪辑")
                 CmdLog($"分析完成: {clipList.Count} 段剪辑")
                 Dim ext2 As String = (If(ext, "")).Trim().ToLowerInvariant()

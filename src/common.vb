@@ -7,7 +7,7 @@ Module common
     Public int_time As Single = 0.3
     Public min_volume As Single = -30
     Public Samp_Rate As Integer = 11025
-    Public WorkSetp As Integer = 0
+    Public WorkStep As Integer = 0
     Public MeTitle As String = "GALSAREN 自动剪辑配音空隙"
 
     ''' <summary>

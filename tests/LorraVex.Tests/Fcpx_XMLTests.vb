@@ -14,7 +14,7 @@ Public Class Fcpx_XMLTests
         common.FILEPATH = Path.Combine(dir, "take.wav")
         Media.LoadToneSilenceTone()
         common.AsyncCheckWavePoint()
-        common.WorkSetp = 2
+        common.WorkStep = 2
 
         Fcpx_XML.OutputXML()
 
