@@ -29,21 +29,21 @@ Public Class GalsarenAPP
                 Dim config As Object = configData("config")
                 ' ver.latest must parse as a Version; if it does not, the outer catch ends the
                 ' call before push data loads.
-                Dim ver As New Version(config("ver.latest"))
+                Dim latestVer As New Version(config("ver.latest"))
                 Dim vermsg As String = config("ver.msg")
 
                 '判断Push
-                Dim Version As Version = My.Application.Info.Version
+                Dim currentVer As Version = My.Application.Info.Version
                 ' Push data loads before the version check, so GetPushData fires whether or not an
                 ' update exists.
                 LoadPushFromJson(config)
 
                 ' Version compares component by component, so 1.2.10 counts as newer than 1.2.9.
-                If Version < ver Then
+                If currentVer < latestVer Then
                     Try
                         ' The payload is {latest version, message}; exceptions from handlers are
                         ' swallowed here.
-                        RaiseEvent GetGalsarenAPP({ver.ToString, vermsg})
+                        RaiseEvent GetGalsarenAPP({latestVer.ToString, vermsg})
                     Catch ex As Exception
 
                     End Try
@@ -56,15 +56,15 @@ Public Class GalsarenAPP
         End Try
     End Sub
 
-    Private Sub LoadPushFromJson([base] As Object)
+    Private Sub LoadPushFromJson(config As Object)
         Try
-            NewServerData.PushText1 = [base]("push_1")
-            NewServerData.PushText2 = [base]("push_2")
-            NewServerData.PushText3 = [base]("push_3")
+            NewServerData.PushText1 = config("push_1")
+            NewServerData.PushText2 = config("push_2")
+            NewServerData.PushText3 = config("push_3")
 
-            NewServerData.PushText1_Url = [base]("url_1")
-            NewServerData.PushText2_Url = [base]("url_2")
-            NewServerData.PushText3_Url = [base]("url_3")
+            NewServerData.PushText1_Url = config("url_1")
+            NewServerData.PushText2_Url = config("url_2")
+            NewServerData.PushText3_Url = config("url_3")
 
             ' Raised with 1 only after all six fields are set; on 0, fields assigned before the
             ' failure keep their new values.

@@ -45,9 +45,9 @@ Partial Public Class MainWindow
 
 
     ''' <summary>
-    ''' modesw turns on two seconds after a UI-mode load. Until then CB_WorkModeMD sends no report,
-    ''' so selection changes during startup are not counted. Command mode never calls this, so
-    ''' modesw stays False there.
+    ''' modesw turns on two seconds after a UI-mode load. Until then CB_WorkMode_SelectionChanged
+    ''' sends no report, so selection changes during startup are not counted. Command mode never
+    ''' calls this, so modesw stays False there.
     ''' </summary>
     Private Async Sub await_2s()
         Await System.Threading.Tasks.Task.Delay(2000)
@@ -67,8 +67,8 @@ Partial Public Class MainWindow
         Else
             Me.Left = Double.Parse(GalsarenSetting.GetSetting("WPX", "0"))
             Me.Top = Double.Parse(GalsarenSetting.GetSetting("WPY", "0"))
-            Dim row As Integer = Integer.Parse(GalsarenSetting.GetSetting("Run", "0"))
-            GalsarenSetting.SaveSetting("Run", (row + 1))
+            Dim runCount As Integer = Integer.Parse(GalsarenSetting.GetSetting("Run", "0"))
+            GalsarenSetting.SaveSetting("Run", (runCount + 1))
         End If
 
         Me.DataContext = common.ThisViewModel
@@ -271,40 +271,40 @@ Partial Public Class MainWindow
         If UiGrapWave.Visibility = Visibility.Visible Then
             CanvasWave.Children.Clear()
 
-            Dim time As Double = 0
+            Dim lineX As Double = 0
             Dim canvasWidth = CanvasWave.ActualWidth
             ' 控制幅度的系数
-            Dim i As Integer = waveDataSingle.Count / canvasWidth '采样点
+            Dim samplesPerPixel As Integer = waveDataSingle.Count / canvasWidth '采样点
             Dim Waveheight As Double = 90
-            For i2 As Integer = 0 To waveDataSingle.Count - 1 Step Math.Max(1, i / 2)
+            For i2 As Integer = 0 To waveDataSingle.Count - 1 Step Math.Max(1, samplesPerPixel / 2)
 
-                time = time + 0.5
+                lineX = lineX + 0.5
 
                 Dim level = Math.Abs(SampleToDecibel(waveDataSingle(i2)))
 
                 ' Level is the absolute dB value, compressed by a 0.6 power and clamped to 0..90.
-                ' Each line runs from the bottom (y 90) up to y = x, so louder samples (smaller
-                ' level) draw longer lines. Example: level 30 gives 90 × (1/3)^0.6 ≈ 46.5.
-                Dim x As Single = Math.Max(0, Waveheight * Math.Pow(level / Waveheight, 0.6F))
-                x = Math.Min(Waveheight, x)
+                ' Each line runs from the bottom (y 90) up to y = lineTop, so louder samples
+                ' (smaller level) draw longer lines. Example: level 30 gives 90 × (1/3)^0.6 ≈ 46.5.
+                Dim lineTop As Single = Math.Max(0, Waveheight * Math.Pow(level / Waveheight, 0.6F))
+                lineTop = Math.Min(Waveheight, lineTop)
                 ' The sample index travels in ToolTip for the hover readout. Type 1 paints the
                 ' line red when the sample falls inside a clip entry.
-                DrawHorizontalLine(i2, time, Waveheight, time, x, CheckClipListState(i2))
+                DrawVerticalLine(i2, lineX, Waveheight, lineX, lineTop, CheckClipListState(i2))
             Next
 
         End If
 
     End Sub
 
-    Private Sub DrawHorizontalLine(i As Integer, x1 As Double, y1 As Double, x2 As Double, y2 As Double, Optional type As Integer = 0)
+    Private Sub DrawVerticalLine(i As Integer, x1 As Double, y1 As Double, x2 As Double, y2 As Double, Optional type As Integer = 0)
         Dim line As New Line()
         line.X1 = x1
         line.Y1 = y1
         line.X2 = x2
         line.Y2 = y2
         ' 添加事件处理程序
-        AddHandler line.MouseMove, AddressOf Line_MM
-        AddHandler line.MouseLeave, AddressOf Line_ML
+        AddHandler line.MouseMove, AddressOf Line_MouseMove
+        AddHandler line.MouseLeave, AddressOf Line_MouseLeave
 
         Dim hexColor As String = "908da6"
         Dim baseColor As Color = CType(ColorConverter.ConvertFromString(String.Format("#{0}", hexColor)), Color)
@@ -320,7 +320,7 @@ Partial Public Class MainWindow
         CanvasWave.Children.Add(line)
     End Sub
 
-    Private Sub Line_MM(sender As Object, e As MouseEventArgs)
+    Private Sub Line_MouseMove(sender As Object, e As MouseEventArgs)
         ' 在这里处理事件
         Dim SL As Line = CType(sender, Line)
         ' A Tag of Nothing compares equal to "" in VB, so a fresh line skips the parse. Once the
@@ -365,7 +365,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub Line_ML(sender As Object, e As MouseEventArgs)
+    Private Sub Line_MouseLeave(sender As Object, e As MouseEventArgs)
         ' 在这里处理事件
         Dim SL As Line = CType(sender, Line)
         Dim propertiesList As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(SL.Tag)
@@ -385,9 +385,9 @@ Partial Public Class MainWindow
     ' 辅助函数 - 判断指定采样点是否处于"剪辑"列表内, 并返回状态编号（1:在列表内，0:不在）
     Private Function CheckClipListState(ByVal index As Integer) As Integer
         ' The binary search needs clipList sorted by start value with no overlapping entries. Both
-        ' bounds are inclusive and are compared to the value from SamplingRateToTime, so that
+        ' bounds are inclusive and are compared to the value from SampleIndexToTime, so that
         ' value must use the same unit as items 1 and 2. An empty list returns 0.
-        Dim ms As Single = SamplingRateToTime(index)
+        Dim seconds As Single = SampleIndexToTime(index)
 
         ' 使用二分查找来查找范围内是否包含二级数组参数
         Dim low As Integer = 0
@@ -400,9 +400,9 @@ Partial Public Class MainWindow
             Dim minValue As Single = Convert.ToSingle(thisData(1))
             Dim maxValue As Single = Convert.ToSingle(thisData(2))
 
-            If ms < minValue Then
+            If seconds < minValue Then
                 high = mid - 1
-            ElseIf ms > maxValue Then
+            ElseIf seconds > maxValue Then
                 low = mid + 1
             Else
                 Return 1
@@ -612,7 +612,7 @@ Partial Public Class MainWindow
 
     '模式下拉列表事件
     '发送报告阻止
-    Private Sub CB_WorkModeMD()
+    Private Sub CB_WorkMode_SelectionChanged()
         If modesw Then
             GalsarenAPP.GalsarenToServer(4)
         End If
@@ -901,9 +901,9 @@ Partial Public Class MainWindow
 
 
     ' 输出格式改变后重新分析
-    Private Async Sub CB_OutputEx_LostFocus(sender As Object, e As RoutedEventArgs)
-        ' Wired to SelectionChanged in XAML. It re-analyses without a report so the size estimate
-        ' follows the chosen format. Before a file loads (step 0) it does nothing.
+    Private Async Sub CB_OutputEx_SelectionChanged(sender As Object, e As RoutedEventArgs)
+        ' It re-analyses without a report so the size estimate follows the chosen format. Before a
+        ' file loads (step 0) it does nothing.
         If common.WorkStep >= 1 Then
             Await RunClipAnalysisAsync(True)
         End If

@@ -15,10 +15,10 @@ Module common
     ''' Unknown extensions are encoded as MP3 with libmp3lame.
     ''' </summary>
     Public Function GetBitrateParameter(ByVal bitrate As Integer) As String
-        Dim text As String = Path.GetExtension(OutputPath).ToLower()
+        Dim ext As String = Path.GetExtension(OutputPath).ToLower()
         Dim result As String
 
-        Select Case text
+        Select Case ext
             Case ".mp3"
                 result = $"-b:a {bitrate}k"
             Case ".m4a", ".aac"
@@ -98,28 +98,28 @@ Module common
             'clip_state 表示当前是否处于说话中
             If (checkVolume = GetClip_State()) = True Then
                 ' Same state as the current segment, so only its end time moves forward.
-                EditClipList_EndTime(SamplingRateToTime(i))
+                EditClipList_EndTime(SampleIndexToTime(i))
             Else
                 ' On a state change, a segment longer than int_time is trimmed by int_time/2 at
                 ' each end. With 0.3, 1.0–2.0 becomes 1.15–1.85.
                 If CheckIntervalTime() = True Then
                     Dim item As String() = clipList(clipList.Count - 1)
-                    Dim num1 As Single = CType(item(1), Single)
-                    Dim num2 As Single = CType(item(2), Single)
-                    clipList(clipList.Count - 1)(1) = num1 + (int_time / 2)
-                    clipList(clipList.Count - 1)(2) = num2 - (int_time / 2)
+                    Dim segStart As Single = CType(item(1), Single)
+                    Dim segEnd As Single = CType(item(2), Single)
+                    clipList(clipList.Count - 1)(1) = segStart + (int_time / 2)
+                    clipList(clipList.Count - 1)(2) = segEnd - (int_time / 2)
                 Else
                     ' Segments no longer than int_time are dropped, whether sound or quiet.
                     clipList.RemoveAt(clipList.Count - 1)
                 End If
                 ' The new segment starts with zero length at the change point.
-                clipList.Add(New String() {If(checkVolume, 1, 0), SamplingRateToTime(i), SamplingRateToTime(i)})
+                clipList.Add(New String() {If(checkVolume, 1, 0), SampleIndexToTime(i), SampleIndexToTime(i)})
             End If
         Next
         ' After the scan, the last segment's start moves later by int_time. With 0.3, 5.0 becomes
         ' 5.3.
-        Dim firstValue As Single = CType(clipList(clipList.Count - 1)(1), Single)
-        clipList(clipList.Count - 1)(1) = (firstValue + int_time)
+        Dim lastStart As Single = CType(clipList(clipList.Count - 1)(1), Single)
+        clipList(clipList.Count - 1)(1) = (lastStart + int_time)
 
         '检查是否有关联字幕
         If SW_LinkSubtitle_State = True Then
@@ -152,9 +152,9 @@ Module common
 
     Private Function CheckIntervalTime() As Boolean
         Dim cIRet As Boolean = Nothing
-        Dim TimefirstValue As Single = CType(clipList(clipList.Count - 1)(1), Single)
-        Dim PTimefirstValue As Single = CType(clipList(clipList.Count - 1)(2), Single)
-        If (PTimefirstValue - TimefirstValue) > int_time Then
+        Dim segStart As Single = CType(clipList(clipList.Count - 1)(1), Single)
+        Dim segEnd As Single = CType(clipList(clipList.Count - 1)(2), Single)
+        If (segEnd - segStart) > int_time Then
             cIRet = True
         Else
             cIRet = False
@@ -184,8 +184,8 @@ Module common
     ''' Converts a sample index to seconds. Index 22050 at 11025 Hz is 2.0 s, so the waveform must
     ''' be decoded at Samp_Rate.
     ''' </summary>
-    Public Function SamplingRateToTime(inputSingle As Single) As Single
-        Dim num_minus As Single = inputSingle / Samp_Rate
+    Public Function SampleIndexToTime(sampleIndex As Single) As Single
+        Dim num_minus As Single = sampleIndex / Samp_Rate
         Return num_minus
     End Function
 
@@ -275,10 +275,10 @@ Module common
         If String.IsNullOrEmpty(ffmpeg_cmd) Then Return False
         ' The command file sits beside the output, e.g. "out.mp3" gives "out.mp3_ffmpeg.txt".
         ' ffmpeg is run from that file.
-        Dim cmdlogfile As String = OutputPath + "_ffmpeg.txt"
-        WriteFFmpegCommandToFile(ffmpeg_cmd, cmdlogfile)
+        Dim cmdFile As String = OutputPath + "_ffmpeg.txt"
+        WriteFFmpegCommandToFile(ffmpeg_cmd, cmdFile)
         Await Task.Delay(30)
-        Dim ret As Boolean = Await ProcessMediaWithFFmpeg(cmdlogfile, OutputPath) 'outfile为输出文件
+        Dim ret As Boolean = Await ProcessMediaWithFFmpeg(cmdFile, OutputPath) 'outfile为输出文件
         Return ret
     End Function
 
