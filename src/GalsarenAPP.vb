@@ -107,12 +107,12 @@ Public Class GalsarenAPP
         ' GetSetting returns "0" when the key is absent, so a missing ID fails the length check
         ' and is regenerated. IDs built below are 23 characters long and pass.
         If vID = Nothing Or vID.Length < 18 Or vID.Length > 24 Then
-            Dim gg As String = ToSha256(Guid.NewGuid.ToString()).Substring(0, 20)
+            Dim newId As String = ToSha256(Guid.NewGuid.ToString()).Substring(0, 20)
             ' Each insert index counts the dashes already added, splitting 20 hex characters into
             ' groups of five: 0123456789abcdef0123 becomes 01234-56789-abcde-f0123.
-            gg = gg.Insert(5, "-").Insert(11, "-").Insert(17, "-")
-            GalsarenSetting.SaveSetting("GUID", gg)
-            vID = gg
+            newId = newId.Insert(5, "-").Insert(11, "-").Insert(17, "-")
+            GalsarenSetting.SaveSetting("GUID", newId)
+            vID = newId
         End If
 
         Using httpClient As New HttpClient()

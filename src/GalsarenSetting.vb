@@ -12,9 +12,9 @@ Module GalsarenSetting
     ''' four keys.
     ''' </summary>
     Public Sub SETUP()
-        Dim gg As String = ToSha256(Guid.NewGuid.ToString()).Substring(0, 20)
-        gg = gg.Insert(5, "-").Insert(11, "-").Insert(17, "-")
-        SaveSetting("GUID", gg)
+        Dim newId As String = ToSha256(Guid.NewGuid.ToString()).Substring(0, 20)
+        newId = newId.Insert(5, "-").Insert(11, "-").Insert(17, "-")
+        SaveSetting("GUID", newId)
         SaveSetting("WPX", "300")
         SaveSetting("WPY", "300")
         SaveSetting("Run", "1")

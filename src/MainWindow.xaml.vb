@@ -1118,9 +1118,9 @@ Partial Public Class MainWindow
 
 
         '检查文件是否都存在
-        For Each b As String In fList.ToList
-            If Not File.Exists(b) Then
-                fList.Remove(b)
+        For Each batchFile As String In fList.ToList
+            If Not File.Exists(batchFile) Then
+                fList.Remove(batchFile)
             End If
         Next
 
@@ -1130,20 +1130,20 @@ Partial Public Class MainWindow
 
         ' Files run strictly one after another, since each step reads the shared common.FILEPATH,
         ' clipList and waveform data.
-        For Each b As String In fList
+        For Each batchFile As String In fList
             '延迟100ms，准备下一个文件,并更新UI
             Await System.Threading.Tasks.Task.Delay(100)
             BtnStartBatch.Content = $"处理中 ({index + 1}/{fListCount})"
 
             ' 更新文件路径
-            common.FILEPATH = b
+            common.FILEPATH = batchFile
             NewConfig.InputFilePath = common.FILEPATH
 
             ' 加载媒体文件
-            Dim lmf = Await LoadMediaFileAsync(False)
+            Dim isLoaded = Await LoadMediaFileAsync(False)
 
-            If Not lmf Then
-                echo($"批量：读取失败，跳过 {b}")
+            If Not isLoaded Then
+                echo($"批量：读取失败，跳过 {batchFile}")
                 ' The index advances for every path, skipped or not, so the progress text stays in
                 ' step with fListCount.
                 index = index + 1
@@ -1151,10 +1151,10 @@ Partial Public Class MainWindow
             End If
 
             ' 移除静音片段
-            Dim rca = Await RunClipAnalysisAsync()
+            Dim isAnalysed = Await RunClipAnalysisAsync()
 
-            If Not rca Then
-                echo($"批量：分析失败，跳过 {b}")
+            If Not isAnalysed Then
+                echo($"批量：分析失败，跳过 {batchFile}")
                 index = index + 1
                 Continue For
             End If

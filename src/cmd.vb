@@ -5,23 +5,22 @@ Module Cmd
     Public Async Function CommandMode() As Task(Of Boolean)
         ' Positional arguments: 1 is the input file, 3 the gap seconds, 4 the dB threshold, 5 the
         ' output extension, 6 the output path. Missing ones become empty.
-        Dim i As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 1, CmdFixedParams(1), "")
-        Dim j As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 2, CmdFixedParams(2), "")
-        Dim x As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 3, CmdFixedParams(3), "")
-        Dim x2 As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 4, CmdFixedParams(4), "")
+        Dim inputFile As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 1, CmdFixedParams(1), "")
+        Dim intTimeText As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 3, CmdFixedParams(3), "")
+        Dim minVolumeText As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 4, CmdFixedParams(4), "")
         Dim ext As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 5, CmdFixedParams(5), "")
         Dim outpath As String = If(CmdFixedParams IsNot Nothing AndAlso CmdFixedParams.Length > 6, CmdFixedParams(6), "")
 
         ' 校验输入文件
-        If String.IsNullOrWhiteSpace(i) OrElse Not File.Exists(i) Then
-            echo("输入文件不存在: " & i)
-            CmdLog("输入文件不存在: " & i)
+        If String.IsNullOrWhiteSpace(inputFile) OrElse Not File.Exists(inputFile) Then
+            echo("输入文件不存在: " & inputFile)
+            CmdLog("输入文件不存在: " & inputFile)
             Return False
         End If
 
         ' 清理日志文件
         If File.Exists(cmdlogPath) Then File.Delete(cmdlogPath)
-        FILEPATH = i
+        FILEPATH = inputFile
         echo("命令行参数解析完成，开始处理...")
         Await Task.Delay(200)
         Return Await Task.Run(
@@ -43,13 +42,13 @@ Module Cmd
                 Try
                     ' Empty or unparseable values fall back to 0.3 s and −30 dB. Both are read with a
                     ' point decimal, whatever the machine's locale.
-                    int_time = Single.Parse(x, System.Globalization.CultureInfo.InvariantCulture)
+                    int_time = Single.Parse(intTimeText, System.Globalization.CultureInfo.InvariantCulture)
                 Catch
                     int_time = 0.3
                 End Try
 
                 Try
-                    min_volume = Single.Parse(x2, System.Globalization.CultureInfo.InvariantCulture)
+                    min_volume = Single.Parse(minVolumeText, System.Globalization.CultureInfo.InvariantCulture)
                 Catch
                     min_volume = -30
                 End Try
@@ -61,11 +60,11 @@ Module Cmd
                 WorkStep = 2
                 echo($"分析完成: {clipList.Count} 段剪辑")
                 CmdLog($"分析完成: {clipList.Count} 段剪辑")
-                Dim ext2 As String = (If(ext, "")).Trim().ToLowerInvariant()
+                Dim outExtension As String = (If(ext, "")).Trim().ToLowerInvariant()
                 ' Accepts both "mp3" and ".mp3"; without -f the output is MP3.
-                If ext2 = "" Then ext2 = ".mp3"
-                If Not ext2.StartsWith(".") Then ext2 = "." & ext2
-                Select Case ext2
+                If outExtension = "" Then outExtension = ".mp3"
+                If Not outExtension.StartsWith(".") Then outExtension = "." & outExtension
+                Select Case outExtension
                     Case ".mp3"
                         ' Other extensions keep the current bitrate and CRF values.
                         outPutBitrate = 320
@@ -73,12 +72,12 @@ Module Cmd
                         outPutBitrate = 3000
                         outPutCRF = 27
                 End Select
-                CmdLog($"exName: {ext2}")
+                CmdLog($"exName: {outExtension}")
                 ' 生成输出文件名并执行导出
                 Dim baseName As String = IO.Path.GetFileNameWithoutExtension(FILEPATH)
                 ' The default output goes next to the input, e.g. take.wav exported as MP3 becomes
                 ' galsaren_take.mp3.
-                Dim outName As String = "galsaren_" & baseName & ext2
+                Dim outName As String = "galsaren_" & baseName & outExtension
 
 
                 If String.IsNullOrEmpty(outpath) Then
@@ -86,7 +85,7 @@ Module Cmd
                 End If
                 ' A given output path without an extension gets the requested one appended.
                 If String.IsNullOrEmpty(IO.Path.GetExtension(outpath)) Then
-                    outpath = outpath & ext2
+                    outpath = outpath & outExtension
                 End If
                 ' 删除已存在的输出文件
                 If File.Exists(outpath) Then File.Delete(outpath)
