@@ -13,7 +13,6 @@ Class Application
         fixedParams(6) = "" '-output(輸出)
         '開始CMD解析
         Dim args = e.Args
-        Dim fixedParamsRef = fixedParams
         Try
             Dim i As Integer = 0
             Dim isCommand As Boolean = False
@@ -62,7 +61,7 @@ Class Application
             Exit Sub
         End Try
         '開始CMD分發
-        StartMainWindow(fixedParamsRef)
+        StartMainWindow(fixedParams)
     End Sub
 
     Private Sub StartMainWindow(ByVal params() As String)

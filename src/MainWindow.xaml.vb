@@ -171,7 +171,6 @@ Partial Public Class MainWindow
 
                 If CB_WorkMode.SelectedIndex = 1 Then
                     '加入批处理列表
-                    Dim oldString As String = WorkMode2_BatchFilesPath.Text
                     Dim newString As String = ""
                     For Each file As String In filePaths
                         newString = newString & file & vbCrLf
@@ -227,11 +226,8 @@ Partial Public Class MainWindow
     Public Sub DataParse()
         ' 输入时长
         Try
-            Dim inputText As String = inputBox_intTime.Text
-
             ' 使用Single.Parse方法将字符串转换为Single类型
-            Dim result As Single = Single.Parse(inputText)
-            common.int_time = result
+            common.int_time = Single.Parse(inputBox_intTime.Text)
         Catch ex As Exception
             ' 解析失败，处理异常情况
             common.int_time = 0.3
@@ -240,11 +236,8 @@ Partial Public Class MainWindow
 
         ' 输入阈值
         Try
-            Dim inputText As String = inputBox_Vol.Text
-
             ' 使用Single.Parse方法将字符串转换为Single类型
-            Dim result As Single = Single.Parse(inputText)
-            common.min_volume = result
+            common.min_volume = Single.Parse(inputBox_Vol.Text)
         Catch ex As Exception
             ' 解析失败，处理异常情况
             common.min_volume = -30
@@ -306,8 +299,7 @@ Partial Public Class MainWindow
         AddHandler line.MouseMove, AddressOf Line_MouseMove
         AddHandler line.MouseLeave, AddressOf Line_MouseLeave
 
-        Dim hexColor As String = "908da6"
-        Dim baseColor As Color = CType(ColorConverter.ConvertFromString(String.Format("#{0}", hexColor)), Color)
+        Dim baseColor As Color = CType(ColorConverter.ConvertFromString("#908da6"), Color)
 
         If type = 1 Then
             baseColor = CType(ColorConverter.ConvertFromString("#DC3545"), Color)
@@ -654,7 +646,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub BtnAddFileBatch()
-        Dim oldString As String = WorkMode2_BatchFilesPath.Text
         Dim newString As String = ""
         For Each file As String In Addfile()
             newString = newString & file & vbCrLf
@@ -919,7 +910,7 @@ Partial Public Class MainWindow
     ' 波形分析（根据函数参数执行不同的任务）
     Private Async Function RunClipAnalysisAsync(Optional notReportServer As Boolean = False) As Task(Of Boolean)
         Try
-            If CStr(common.FILEPATH) = Nothing Or Not File.Exists(common.FILEPATH) Then
+            If common.FILEPATH = Nothing Or Not File.Exists(common.FILEPATH) Then
                 TBfilePath.Text = "未选择文件"
                 Return False
             End If
@@ -976,7 +967,7 @@ Partial Public Class MainWindow
             common.WorkStep = 2
 
             ' 改变"正在加载"
-            ThisViewModel.MeTitle = $"{common.MeTitle}" & $" - {tool_ffmpeg.waveDataSingle.Count:N0} 个浮点 {clipList.Count:N0} 段剪辑"
+            ThisViewModel.MeTitle = $"{common.MeTitle} - {tool_ffmpeg.waveDataSingle.Count:N0} 个浮点 {clipList.Count:N0} 段剪辑"
             ThisViewModel.ProcessBox_Visibility = Visibility.Hidden
 
             DrawWave()
@@ -1076,7 +1067,7 @@ Partial Public Class MainWindow
             Await System.Threading.Tasks.Task.Delay(200)
 
             If Await common.OutputFile() = True Then
-                common.ThisViewModel.MeTitle = $"{common.MeTitle}"
+                common.ThisViewModel.MeTitle = common.MeTitle
                 common.ThisViewModel.ProcessBox_Visibility = Visibility.Collapsed
                 ' Only single-file mode offers to open the folder, so a batch run is not
                 ' interrupted after each file.
@@ -1174,7 +1165,7 @@ Partial Public Class MainWindow
         '复位按钮功能
         BtnStartBatch.IsEnabled = True
         Me.BtnStartBatch.Content = "开始队列"
-        Dim result As MsgBoxResult = MsgBox($"{fListCount} 个文件处理完成！", MsgBoxStyle.Information, "完成")
+        MsgBox($"{fListCount} 个文件处理完成！", MsgBoxStyle.Information, "完成")
 
     End Sub
 
@@ -1233,7 +1224,7 @@ Partial Public Class MainWindow
 
         End Try
 
-        common.ThisViewModel.MeTitle = $"{common.MeTitle}"
+        common.ThisViewModel.MeTitle = common.MeTitle
 
         TextVer.Text = "EvdaLio 2026  |  ver " & My.Application.Info.Version.ToString
 

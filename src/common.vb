@@ -185,8 +185,7 @@ Module common
     ''' be decoded at Samp_Rate.
     ''' </summary>
     Public Function SampleIndexToTime(sampleIndex As Single) As Single
-        Dim num_minus As Single = sampleIndex / Samp_Rate
-        Return num_minus
+        Return sampleIndex / Samp_Rate
     End Function
 
 #Region "格式化显示剪辑时长"
@@ -278,8 +277,7 @@ Module common
         Dim cmdFile As String = OutputPath + "_ffmpeg.txt"
         WriteFFmpegCommandToFile(ffmpeg_cmd, cmdFile)
         Await Task.Delay(30)
-        Dim ret As Boolean = Await ProcessMediaWithFFmpeg(cmdFile, OutputPath) 'outfile为输出文件
-        Return ret
+        Return Await ProcessMediaWithFFmpeg(cmdFile, OutputPath) 'outfile为输出文件
     End Function
 
 #End Region
