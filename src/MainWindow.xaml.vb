@@ -122,16 +122,15 @@ Partial Public Class MainWindow
                         ' 选择的文件合法，允许拖放
                         e.Effects = DragDropEffects.Copy
                         common.ThisViewModel.MeTitle = "拖放文件"
-                        ' These numbers are the Visibility enum: 0 Visible, 1 Hidden, 2 Collapsed.
-                        AddFileBox.Visibility = 0
-                        AddfileBoxIcon1.Visibility = 0
-                        AddfileBoxIcon2.Visibility = 2
+                        AddFileBox.Visibility = Visibility.Visible
+                        AddfileBoxIcon1.Visibility = Visibility.Visible
+                        AddfileBoxIcon2.Visibility = Visibility.Collapsed
                     Else
                         ' 实时监视模式下，不接受拖入文件开始剪辑
                         common.ThisViewModel.MeTitle = "当前是实时监视模式"
-                        AddFileBox.Visibility = 0
-                        AddfileBoxIcon1.Visibility = 2
-                        AddfileBoxIcon2.Visibility = 0
+                        AddFileBox.Visibility = Visibility.Visible
+                        AddfileBoxIcon1.Visibility = Visibility.Collapsed
+                        AddfileBoxIcon2.Visibility = Visibility.Visible
                     End If
                 Else
 
@@ -148,13 +147,13 @@ Partial Public Class MainWindow
 
     Private Sub Window_DragLeave(ByVal sender As Object, ByVal e As DragEventArgs)
         common.ThisViewModel.MeTitle = common.MeTitle
-        AddFileBox.Visibility = 1
+        AddFileBox.Visibility = Visibility.Hidden
     End Sub
 
 
     Private Sub Window_Drop(ByVal sender As Object, ByVal e As DragEventArgs)
         common.ThisViewModel.MeTitle = common.MeTitle
-        AddFileBox.Visibility = 1
+        AddFileBox.Visibility = Visibility.Hidden
         ' 处理放置事件，获取文件路径
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             Dim filePaths As String() = CType(e.Data.GetData(DataFormats.FileDrop), String())
@@ -353,7 +352,7 @@ Partial Public Class MainWindow
                                      FormatDuration(i / Samp_Rate),
                                      i)
 
-        CanvasTimeCode.Visibility = 0
+        CanvasTimeCode.Visibility = Visibility.Visible
 
     End Sub
 
@@ -368,7 +367,7 @@ Partial Public Class MainWindow
         SL.Stroke = New SolidColorBrush(CType(ColorConverter.ConvertFromString(propertiesList("Stroke")), Color))
 
         CanvasTimeCode.Text = ""
-        CanvasTimeCode.Visibility = 1
+        CanvasTimeCode.Visibility = Visibility.Hidden
         ' Clearing Tag lets the next MouseMove record the line's original geometry and colour
         ' again.
         SL.Tag = ""
@@ -524,7 +523,7 @@ Partial Public Class MainWindow
         ' The window is hidden before saving. Interval and threshold are saved as raw text and
         ' Loaded parses them, so non-numeric text there aborts its settings block. The position
         ' saved is the normal one, also when the window is minimized or maximized.
-        Me.Visibility = 1
+        Me.Visibility = Visibility.Hidden
 
         GalsarenSetting.SaveSetting("WPX", Me.RestoreBounds.Left)
         GalsarenSetting.SaveSetting("WPY", Me.RestoreBounds.Top)
@@ -541,7 +540,7 @@ Partial Public Class MainWindow
     Public Sub CallGalsarenAPP(ByVal serverData() As String)
         If Cmd.CmdFixedParams(0) = 0 Then
             '有新版本
-            TextUpdate.Visibility = 0
+            TextUpdate.Visibility = Visibility.Visible
             TextUpdate.Text = $"有新版本 (v{serverData(0)}) 可下载"
             TextUpdate.ToolTip = serverData(1)
         End If
@@ -615,21 +614,21 @@ Partial Public Class MainWindow
     Private Sub CB_WorkModeChanged()
         ' All panels are hidden first, then only the selected mode's panel is shown. Mode 2 leaves
         ' common.BatchMode unchanged.
-        WorkMode1.Visibility = 2
-        WorkMode2.Visibility = 2
-        WorkMode3.Visibility = 2
-        UiGrapWave.Visibility = 2
+        WorkMode1.Visibility = Visibility.Collapsed
+        WorkMode2.Visibility = Visibility.Collapsed
+        WorkMode3.Visibility = Visibility.Collapsed
+        UiGrapWave.Visibility = Visibility.Collapsed
         Select Case CB_WorkMode.SelectedIndex
             Case 0 '本地文件分析
-                WorkMode1.Visibility = 0
-                UiGrapWave.Visibility = 0
+                WorkMode1.Visibility = Visibility.Visible
+                UiGrapWave.Visibility = Visibility.Visible
                 common.BatchMode = False
             Case 1 '批处理
-                WorkMode2.Visibility = 0
+                WorkMode2.Visibility = Visibility.Visible
                 common.BatchMode = True
                 common.BatchFileReplace = CB_BatchFileReplace.IsChecked
             Case 2 '不破坏视频实时监听
-                WorkMode3.Visibility = 0
+                WorkMode3.Visibility = Visibility.Visible
             Case Else
 
         End Select
@@ -1095,7 +1094,7 @@ Partial Public Class MainWindow
     '批处理导出
     Private Async Sub BtnBatchOutput()
         If String.IsNullOrEmpty(Me.WorkMode2_BatchFilesPath.Text) Then
-            MsgBox("请先导入文件路径列表", 0, "提示")
+            MsgBox("请先导入文件路径列表", MsgBoxStyle.OkOnly, "提示")
             Exit Sub
         End If
 
@@ -1197,7 +1196,7 @@ Partial Public Class MainWindow
                 Application.Current.Shutdown(2)
                 Exit Sub
             Else
-                TextFFMPEG.Visibility = 0
+                TextFFMPEG.Visibility = Visibility.Visible
 
                 Dim result As MsgBoxResult = MsgBox($"ffmpeg.exe 模块不存在，需要下载该组件，并放在本工具同目录位置，才能正常使用。{vbCrLf}{vbCrLf}或重新下载本工具，也能解决问题。点击确定打开下载页面。", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "错误")
                 If result = MsgBoxResult.Yes Then
@@ -1249,7 +1248,7 @@ Partial Public Class MainWindow
 
         If IsCmd Then
             'CMD模式
-            Me.Visibility = 2
+            Me.Visibility = Visibility.Collapsed
             common.cmdMode = True
             echo("CommandMode: True")
             Dim success = Await Cmd.CommandMode()
