@@ -7,9 +7,9 @@ Class Application
         fixedParams(0) = "0"
         fixedParams(1) = "" '-Input
         fixedParams(2) = "" '-p(圖片輸出配置)
-        fixedParams(3) = "" '-s(啟動截圖)
+        fixedParams(3) = "" '-s(間隔秒數)
         fixedParams(4) = "" '-mindb(音量閾值)
-        fixedParams(5) = "" '-f(軟音頻衰减系數)
+        fixedParams(5) = "" '-f(輸出格式)
         fixedParams(6) = "" '-output(輸出)
         '開始CMD解析
         Dim args = e.Args

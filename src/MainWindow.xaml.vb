@@ -536,7 +536,7 @@ Partial Public Class MainWindow
     End Sub
 
 
-    ' 回调函数 - 接受 GalsarenAPP.CheckUpdate 返回的参数
+    ' 回调函数 - 接受 GalsarenAPP.GetGalsarenAPP 返回的参数
     Public Sub CallGalsarenAPP(ByVal serverData() As String)
         If Cmd.CmdFixedParams(0) = 0 Then
             '有新版本
